@@ -11,7 +11,7 @@ GO
 CREATE PROCEDURE dbo.MSPDeleteFiles @FilePath nvarchar(4000), @FilePattern nvarchar(4000)
 AS EXTERNAL NAME [FileManipulationSQLCLRExternal].[FileManipulationSQLCLRExternal.StoredProcedures].MSPDeleteFiles
 GO
-CREATE PROCEDURE dbo.MSPGetFileSpecs @FilePath nvarchar(4000), @FileName nvarchar(4000), @FileSize int OUTPUT, @FileDt datetime OUTPUT, @FileExistFlag tinyint OUTPUT
+CREATE PROCEDURE dbo.MSPGetFileSpecs @FilePath nvarchar(4000), @FileName nvarchar(4000), @FileSize bigint OUTPUT, @FileDt datetime OUTPUT, @FileExistFlag tinyint OUTPUT
 AS EXTERNAL NAME [FileManipulationSQLCLRExternal].[FileManipulationSQLCLRExternal.StoredProcedures].MSPGetFileSpecs
 GO
 CREATE PROCEDURE dbo.MSPMakeDirectory @FullDirectoryPath nvarchar(4000)
@@ -44,6 +44,6 @@ GO
 CREATE FUNCTION dbo.MFGetDirectoryList (@Directory nvarchar(4000)) RETURNS TABLE (FilePath nvarchar(128), FileName nvarchar(128), FileNameWithPath nvarchar(255))
 AS EXTERNAL NAME [FileManipulationSQLCLRExternal].[FileManipulationSQLCLRExternal.UserDefinedFunctions].MFGetDirectoryList
 GO
-CREATE FUNCTION dbo.MFGetFileSpecs (@FilePath nvarchar(4000), @FileName nvarchar(4000)) RETURNS TABLE (FileSize int, FileDt datetime, FileExistFlag tinyint)
+CREATE FUNCTION dbo.MFGetFileSpecs (@FilePath nvarchar(4000), @FileName nvarchar(4000)) RETURNS TABLE (FileSize bigint, FileDt datetime, FileExistFlag tinyint)
 AS EXTERNAL NAME [FileManipulationSQLCLRExternal].[FileManipulationSQLCLRExternal.UserDefinedFunctions].MFGetFileSpecs
 GO

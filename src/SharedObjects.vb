@@ -99,7 +99,7 @@ Class SharedObjects
         sSourceFileNameWithPath = GetFileNameWPath(SourceFilePath, SourceFileName)
         sDestinationFileNameWithPath = GetFileNameWPath(DestinationFilePath, DestinationFileName)
         Try
-            If OverwriteExistingFileFlag Then
+            If OverwriteExistingFileFlag AndAlso FileExistsCheck(sSourceFileNameWithPath) Then
                 DeleteFile(sDestinationFileNameWithPath)
             End If
             System.IO.File.Move(sSourceFileNameWithPath, sDestinationFileNameWithPath)
@@ -152,7 +152,7 @@ Class SharedObjects
 
     Friend Shared Sub GetFileSpecs(ByVal FileName As String _
                            , ByVal FilePath As String _
-                           , ByRef FileSize As Integer _
+                           , ByRef FileSize As Long _
                            , ByRef FileDt As DateTime _
                            , ByRef FileExistFlag As Boolean)
         Dim sFileNameWithPath As String
@@ -165,7 +165,7 @@ Class SharedObjects
     End Sub
 
     Friend Shared Sub GetFileSpecs(ByVal FileNameWithPath As String _
-                               , ByRef FileSize As Integer _
+                               , ByRef FileSize As Long _
                                , ByRef FileDt As DateTime _
                                , ByRef FileExistFlag As Boolean)
         Try
@@ -198,11 +198,11 @@ Class SharedObjects
             If Not FileExistsCheck(FileNameWithPath) Then
                 Throw New System.Exception("File does not exist to get the file image.")
             End If
-            Dim fs As New FileStream(FileNameWithPath, FileMode.Open, FileAccess.Read)
-            Dim RtnBytie(fs.Length - 1) As Byte
-            fs.Read(RtnBytie, 0, fs.Length)
-            fs.Close()
-            Return RtnBytie
+            Using fs As New FileStream(FileNameWithPath, FileMode.Open, FileAccess.Read)
+                Dim RtnBytie(fs.Length - 1) As Byte
+                fs.Read(RtnBytie, 0, fs.Length)
+                Return RtnBytie
+            End Using
         Catch e As Exception
             Throw New Exception("FileName: " & FileNameWithPath, e)
         End Try
@@ -223,9 +223,9 @@ Class SharedObjects
     Friend Shared Sub SaveFileImage(ByVal FileNameWithPath As String _
                                   , ByRef FileBytes() As Byte)
         Try
-            Dim fs As New FileStream(FileNameWithPath, FileMode.Create)
-            fs.Write(FileBytes, 0, FileBytes.Length)
-            fs.Close()
+            Using fs As New FileStream(FileNameWithPath, FileMode.Create)
+                fs.Write(FileBytes, 0, FileBytes.Length)
+            End Using
         Catch e As Exception
             Throw New Exception("FileName: " & FileNameWithPath, e)
         End Try

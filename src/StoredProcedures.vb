@@ -62,10 +62,10 @@ Public Class StoredProcedures
     <Microsoft.SqlServer.Server.SqlProcedure()> _
     Public Shared Function MSPGetFileSpecs(ByVal FilePath As SqlTypes.SqlString _
                                          , ByVal FileName As SqlTypes.SqlString _
-                                         , ByRef FileSize As SqlTypes.SqlInt32 _
+                                         , ByRef FileSize As SqlTypes.SqlInt64 _
                                          , ByRef FileDt As SqlTypes.SqlDateTime _
                                          , ByRef FileExistFlag As SqlTypes.SqlByte) As Integer
-        Dim iFileSize As Integer
+        Dim iFileSize As Long
         Dim dtFileDt As DateTime
         Dim bFileExistFlag As Boolean
         Try
@@ -75,7 +75,7 @@ Public Class StoredProcedures
                 FileDt = dtFileDt
                 FileExistFlag = 1
             Else
-                FileSize = SqlTypes.SqlInt32.Null
+                FileSize = SqlTypes.SqlInt64.Null
                 FileDt = SqlTypes.SqlDateTime.Null
                 FileExistFlag = 0
             End If
@@ -135,7 +135,7 @@ Public Class StoredProcedures
                                           , ByVal FileBytes As SqlTypes.SqlBytes) As Integer
         Dim bArray() As Byte
         Try
-            bArray = FileBytes.Buffer
+            bArray = FileBytes.Value
             SharedObjects.SaveFileImage(FilePath, FileName, bArray)
             Return 0
         Catch eSQL As SqlClient.SqlException

@@ -5,7 +5,7 @@ Public Class UserDefinedFunctions
     <Microsoft.SqlServer.Server.SqlFunction()> _
     Public Shared Function MFBreakFileNameWithPathForFileName(ByVal FileNameWithPath As SqlTypes.SqlString) As SqlTypes.SqlString
         'description: break out the file name part of the incoming string that includes the file path and name
-        Dim sFileNameWithPath As String = FileNameWithPath.ToString.Trim
+        Dim sFileNameWithPath As String = If(FileNameWithPath.IsNull, Nothing, FileNameWithPath.Value.Trim)
         Try
             Return System.IO.Path.GetFileName(sFileNameWithPath)
         Catch e As SqlClient.SqlException
@@ -18,9 +18,10 @@ Public Class UserDefinedFunctions
     <Microsoft.SqlServer.Server.SqlFunction()> _
     Public Shared Function MFBreakFileNameWithPathForFilePath(ByVal FileNameWithPath As SqlTypes.SqlString) As SqlTypes.SqlString
         'description: break out the path part of the incoming string that includes the file path and name
-        Dim sFileNameWithPath As String = FileNameWithPath.ToString.Trim
+        Dim sFileNameWithPath As String = If(FileNameWithPath.IsNull, Nothing, FileNameWithPath.Value.Trim)
         Try
-            Return System.IO.Path.GetDirectoryName(sFileNameWithPath).Trim & "\"
+            Dim sFilePath As String = System.IO.Path.GetDirectoryName(sFileNameWithPath)
+            Return If(sFilePath Is Nothing, SqlTypes.SqlString.Null, sFilePath.Trim & "\")
         Catch e As SqlClient.SqlException
             Throw New Exception("FileName: " & sFileNameWithPath, e)
         Catch eUnhandled As Exception
@@ -86,7 +87,7 @@ Public Class UserDefinedFunctions
     Public Shared Function MFBreakFileNameWithPath(ByVal FileNameWithPath As SqlTypes.SqlString) As Collections.IEnumerable
         Dim sFileNameWithPath(0) As String
         Try
-            sFileNameWithPath(0) = FileNameWithPath.ToString.Trim
+            sFileNameWithPath(0) = If(FileNameWithPath.IsNull, Nothing, FileNameWithPath.Value.Trim)
             Return sFileNameWithPath
         Catch e As SqlClient.SqlException
             Throw New Exception("FileName: " & sFileNameWithPath(0), e)
@@ -100,7 +101,8 @@ Public Class UserDefinedFunctions
               <Out()> ByRef FileName As SqlTypes.SqlString)
         Dim sFileNameWithPath As String = CType(obj, String)
         Try
-            FilePath = System.IO.Path.GetDirectoryName(sFileNameWithPath).Trim & "\"
+            Dim sFilePath As String = System.IO.Path.GetDirectoryName(sFileNameWithPath)
+            FilePath = If(sFilePath Is Nothing, SqlTypes.SqlString.Null, sFilePath.Trim & "\")
             FileName = System.IO.Path.GetFileName(sFileNameWithPath)
         Catch e As SqlClient.SqlException
             Throw New Exception("FileName: " & sFileNameWithPath, e)
@@ -151,12 +153,12 @@ Public Class UserDefinedFunctions
         IsDeterministic:=False, _
         IsPrecise:=False, _
         FillRowMethodName:="MFGetFileSpecs_FillRow", _
-        TableDefinition:="FileSize int, FileDt datetime, FileExistFlag tinyint")> _
+        TableDefinition:="FileSize bigint, FileDt datetime, FileExistFlag tinyint")> _
     Public Shared Function MFGetFileSpecs(ByVal FilePath As SqlTypes.SqlString, _
                                           ByVal FileName As SqlTypes.SqlString) As Collections.IEnumerable
         'function: get "File specs" (file size and "last modified" date) file exists check for a specified file 
         'inputs: file path and file name
-        'outputs: three values contained in one row: file size (Int), file "last modified" date (DateTime), file existence flag (tinyint))
+        'outputs: three values contained in one row: file size (bigint), file "last modified" date (DateTime), file existence flag (tinyint))
         Dim sFileNameWithPath(0) As String
         Try
             sFileNameWithPath(0) = SharedObjects.GetFileNameWPath(FilePath, FileName)
@@ -169,13 +171,13 @@ Public Class UserDefinedFunctions
     End Function
 
     Public Shared Sub MFGetFileSpecs_FillRow(obj As Object, _
-          <Out()> ByRef FileSize As SqlTypes.SqlInt32, _
+          <Out()> ByRef FileSize As SqlTypes.SqlInt64, _
           <Out()> ByRef FileDt As SqlTypes.SqlDateTime, _
           <Out()> ByRef FileExistFlag As SqlTypes.SqlByte)
         Dim sFileNameWithPath As String = CType(obj, String)
         Dim bFileExistFlag As Boolean
         Dim dtFileDt As DateTime
-        Dim iFileSize As Integer
+        Dim iFileSize As Long
         Try
             SharedObjects.GetFileSpecs(sFileNameWithPath, iFileSize, dtFileDt, bFileExistFlag)
             If bFileExistFlag Then
@@ -183,7 +185,7 @@ Public Class UserDefinedFunctions
                 FileDt = dtFileDt
                 FileExistFlag = 1
             Else
-                FileSize = SqlTypes.SqlInt32.Null
+                FileSize = SqlTypes.SqlInt64.Null
                 FileDt = SqlTypes.SqlDateTime.Null
                 FileExistFlag = 0
             End If

@@ -17,6 +17,13 @@ Public Class RoutineTests
         Return Path.Combine(Folder, FileName)
     End Function
 
+    'a sparse file larger than 2 GB
+    Private Sub MakeBigFile(ByVal FileName As String)
+        Using fs As FileStream = File.Create(Path.Combine(Folder, FileName))
+            fs.SetLength(3000000000L)
+        End Using
+    End Sub
+
     Private Function ReadFile(ByVal FileName As String) As String
         Return File.ReadAllText(Path.Combine(Folder, FileName))
     End Function
@@ -30,7 +37,7 @@ Public Class RoutineTests
         End Try
     End Function
 
-    'call a table-valued function, then the fill-row method that its SqlFunction attribute names for each element, as SQL Server does
+    'call a table-valued function, then the fill-row method that its SqlFunction attribute names for each element, as SQL Server does; a NULL column comes back as Nothing
     Private Shared Function Rows(ByVal FunctionName As String, ByVal ParamArray Args() As Object) As List(Of String())
         Dim Routine As MethodInfo = GetType(UserDefinedFunctions).GetMethod(FunctionName)
         Dim FillRow As MethodInfo = GetType(UserDefinedFunctions).GetMethod(Routine.GetCustomAttribute(Of SqlFunctionAttribute)().FillRowMethodName)
@@ -39,7 +46,7 @@ Public Class RoutineTests
             Dim Row(FillRow.GetParameters().Length - 1) As Object
             Row(0) = obj
             FillRow.Invoke(Nothing, Row)
-            Result.Add(Row.Skip(1).Select(Function(c) c.ToString()).ToArray())
+            Result.Add(Row.Skip(1).Select(Function(c) If(CType(c, INullable).IsNull, Nothing, c.ToString())).ToArray())
         Next
         Return Result
     End Function
@@ -104,17 +111,25 @@ Public Class RoutineTests
     <Fact>
     Public Sub GetFileSpecsReturnsSizeDateAndFlag()
         Dim FileNameWithPath As String = MakeFile("a.txt", "Hello")
-        Dim FileSize As SqlInt32, FileDt As SqlDateTime, FileExistFlag As SqlByte
+        Dim FileSize As SqlInt64, FileDt As SqlDateTime, FileExistFlag As SqlByte
         Assert.Equal(0, StoredProcedures.MSPGetFileSpecs(Folder, "a.txt", FileSize, FileDt, FileExistFlag))
         Assert.Equal(5, FileSize.Value)
         Assert.Equal(New SqlDateTime(File.GetLastWriteTime(FileNameWithPath)), FileDt)
         Assert.Equal(1, FileExistFlag.Value)
+        MakeBigFile("big.bin")
+        Assert.Equal(0, StoredProcedures.MSPGetFileSpecs(Folder, "big.bin", FileSize, FileDt, FileExistFlag))
+        Assert.Equal(3000000000L, FileSize.Value)
     End Sub
 
     <Fact>
     Public Sub SaveFileImageWritesTheBytes()
         Assert.Equal(0, StoredProcedures.MSPSaveFileImage(Folder, "a.bin", New SqlBytes(New Byte() {1, 2, 3})))
         Assert.Equal(New Byte() {1, 2, 3}, File.ReadAllBytes(Path.Combine(Folder, "a.bin")))
+        'only the logical length of a larger buffer
+        Dim Bytes As New SqlBytes(New Byte() {4, 5, 6, 7})
+        Bytes.SetLength(2)
+        Assert.Equal(0, StoredProcedures.MSPSaveFileImage(Folder, "b.bin", Bytes))
+        Assert.Equal(New Byte() {4, 5}, File.ReadAllBytes(Path.Combine(Folder, "b.bin")))
     End Sub
 
     <Fact>
@@ -123,6 +138,13 @@ Public Class RoutineTests
         Assert.Equal("a.txt", UserDefinedFunctions.MFBreakFileNameWithPathForFileName(FileNameWithPath).Value)
         Assert.Equal(Folder & "\", UserDefinedFunctions.MFBreakFileNameWithPathForFilePath(FileNameWithPath).Value)
         Assert.Equal({Folder & "\", "a.txt"}, Rows("MFBreakFileNameWithPath", New SqlString(FileNameWithPath)).Single())
+        'NULL gives NULL, and a root has no folder part
+        Assert.True(UserDefinedFunctions.MFBreakFileNameWithPathForFileName(SqlString.Null).IsNull)
+        Assert.True(UserDefinedFunctions.MFBreakFileNameWithPathForFilePath(SqlString.Null).IsNull)
+        Assert.Equal({Nothing, Nothing}, Rows("MFBreakFileNameWithPath", SqlString.Null).Single())
+        Dim Root As String = Path.GetPathRoot(Folder)
+        Assert.True(UserDefinedFunctions.MFBreakFileNameWithPathForFilePath(Root).IsNull)
+        Assert.Equal({Nothing, ""}, Rows("MFBreakFileNameWithPath", New SqlString(Root)).Single())
     End Sub
 
     <Fact>
@@ -149,15 +171,17 @@ Public Class RoutineTests
         Dim FileNameWithPath As String = MakeFile("a.txt", "Hello")
         Dim FileDt As New SqlDateTime(File.GetLastWriteTime(FileNameWithPath))
         Assert.Equal({"5", FileDt.ToString(), "1"}, Rows("MFGetFileSpecs", New SqlString(Folder), New SqlString("a.txt")).Single())
+        MakeBigFile("big.bin")
+        Assert.Equal("3000000000", Rows("MFGetFileSpecs", New SqlString(Folder), New SqlString("big.bin")).Single()(0))
     End Sub
 
     <Fact>
     Public Sub MissingFileAndFolderAreReportedNotFound()
-        Dim FileSize As SqlInt32, FileDt As SqlDateTime, FileExistFlag As SqlByte
+        Dim FileSize As SqlInt64, FileDt As SqlDateTime, FileExistFlag As SqlByte
         Assert.Equal(0, StoredProcedures.MSPGetFileSpecs(Folder, "none.txt", FileSize, FileDt, FileExistFlag))
         Assert.True(FileSize.IsNull And FileDt.IsNull)
         Assert.Equal(0, FileExistFlag.Value)
-        Assert.Equal({"Null", "Null", "0"}, Rows("MFGetFileSpecs", New SqlString(Folder), New SqlString("none.txt")).Single())
+        Assert.Equal({Nothing, Nothing, "0"}, Rows("MFGetFileSpecs", New SqlString(Folder), New SqlString("none.txt")).Single())
         Assert.Equal(0, UserDefinedFunctions.MFFileExistsCheck(Folder, "none.txt").Value)
         Assert.Equal(0, UserDefinedFunctions.MFFolderExistsCheck(Path.Combine(Folder, "none")).Value)
         Assert.Equal(0, StoredProcedures.MSPDeleteFile(Folder, "none.txt"))
