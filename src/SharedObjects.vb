@@ -199,9 +199,9 @@ Class SharedObjects
                 Throw New System.Exception("File does not exist to get the file image.")
             End If
             Using fs As New FileStream(FileNameWithPath, FileMode.Open, FileAccess.Read)
-                Dim RtnBytie(fs.Length - 1) As Byte
-                fs.Read(RtnBytie, 0, fs.Length)
-                Return RtnBytie
+                Dim RtnBytes(fs.Length - 1) As Byte
+                fs.Read(RtnBytes, 0, fs.Length)
+                Return RtnBytes
             End Using
         Catch e As Exception
             Throw New Exception("FileName: " & FileNameWithPath, e)
