@@ -36,7 +36,7 @@ Class SharedObjects
         'outputs: file existence flag (True or False))
         Dim bFolderExists As Boolean = False
         Try
-            Dim attr As FileAttributes = File.GetAttributes(FullDirectoryPath)
+            File.GetAttributes(FullDirectoryPath)
             bFolderExists = True
         Catch eFNotFound As FileNotFoundException
             bFolderExists = False
